@@ -149,6 +149,8 @@ Module VtaWeb
             Catch ex As Exception
                 strInsRfc = ""
             End Try
+            ' The backup database is attached on the server of BDWeb.
+            modSvrSql = strSvrSql
 
             strBDWeb = "BDWeb"
             ' With POOLING=FALSE every Open starts a new session and every Close ends it.
@@ -492,10 +494,15 @@ Module VtaWeb
                                     decPag = 0
                                 End Try
                                 ' Code "94" is never written as a payment, because it becomes a
-                                ' discount below.
+                                ' discount below. The same duplicate check as the discounts keeps
+                                ' a rerun from adding the payment twice.
                                 If decPag > 0 Then
                                     If Mid(strLinea, 31, 2) <> "94" Then
-                                        Grabar_Pag()
+                                        strDatos = "SELECT * FROM WebPag WHERE WebPag_Fol = " & PreparaStr(strFolCta) & " AND WebPag_Fec = " & PreparaStr(strFecG) & " AND WebPag_Reg = " & PreparaStr(strRcd)
+                                        Leer_Fol()
+                                        If bolExisteFol = False Then
+                                            Grabar_Pag()
+                                        End If
                                     End If
                                 End If
 
