@@ -6,7 +6,7 @@ here=$(cd "$(dirname "$0")" && pwd)
 port=${3:-1433}
 dotnet "$here/stubs/SqlServer/bin/Debug/net10.0/SqlServer.dll" "$2" "$port" &
 server=$!
-for i in $(seq 100); do (echo > "/dev/tcp/127.0.0.1/$port") 2>/dev/null && break; sleep 0.1; done
+for i in $(seq 300); do (echo > "/dev/tcp/127.0.0.1/$port") 2>/dev/null && break; sleep 0.1; done
 (cd "$1" && MONO_IOMAP=all mono "$here/src/bin/Debug/net48/VtaWeb.exe")
 code=$?
 kill $server
