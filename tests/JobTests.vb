@@ -140,27 +140,22 @@ Public Class JobTests
         Assert.False(File.Exists($"{Drive.Root}/TrfRfc/BK{strDay}.zip"))
     End Sub
 
-    ' Job 5: recompute, with tax-included prices and without.
+    ' Job 5: recompute, with tax-included prices ("1") and without ("0").
 
-    <Fact>
-    Public Sub RecomputeSplitsTaxIncludedPrices()
+    <Theory>
+    <InlineData("1", "000042|100|0|100|16|116|0|116|116|0|01|1,002283|100|10|90|14.4|104.4|5|109.4|116|11.6|04|1",
+                "000042|00002|25|25|0|1,000042|00003|50|50|0|1,002283|00006|66.6666|60|10|1")>
+    <InlineData("0", "000042|116|0|116|16|132|0|132|116|0|01|1,002283|116|11.6|104.4|16|120.4|5|125.4|116|11.6|04|1",
+                "000042|00002|29|29|0|1,000042|00003|58|58|0|1,002283|00006|77.3333|69.6|11.6|1")>
+    Public Sub RecomputeTotalsAndLinePrices(ByVal strIvaInc As String, ByVal strTotals As String, ByVal strLines As String)
         Dim drvTest As New Drive()
         drvTest.MakeDatabases()
+        Drive.Sql(Drive.Web, "UPDATE WebPrm SET WebPrm_IvaInc = @p0", strIvaInc)
         TwoTickets()
         drvTest.Run()
-        Assert.Equal({"000042|100|0|100|16|116|0|116|116|0|01|1", "002283|100|10|90|14.4|104.4|5|109.4|116|11.6|04|1"}, Totals())
-        Assert.Equal({"000042|00002|25|25|0|1", "000042|00003|50|50|0|1", "002283|00006|66.6666|60|10|1"}, LinePrices())
-    End Sub
-
-    <Fact>
-    Public Sub RecomputeAddsTaxToPricesWithout()
-        Dim drvTest As New Drive()
-        drvTest.MakeDatabases()
-        Drive.Sql(Drive.Web, "UPDATE WebPrm SET WebPrm_IvaInc = '0'")
-        TwoTickets()
-        drvTest.Run()
-        Assert.Equal({"000042|116|0|116|16|132|0|132|116|0|01|1", "002283|116|11.6|104.4|16|120.4|5|125.4|116|11.6|04|1"}, Totals())
-        Assert.Equal({"000042|00002|29|29|0|1", "000042|00003|58|58|0|1", "002283|00006|77.3333|69.6|11.6|1"}, LinePrices())
+        Assert.Equal(strTotals.Split(","c), Drive.Rows("WebCta", "WebCta_Fol, WebCta_Sub, WebCta_Dsc, WebCta_Net, WebCta_Iva, WebCta_Tot, " &
+                                                        "WebCta_Pro, WebCta_Bru, WebCta_Sub2, WebCta_Dsc2, WebCta_MetPag, WebCta_Sta"))
+        Assert.Equal(strLines.Split(","c), Drive.Rows("WebCdx", "WebCdx_Fol, WebCdx_Reg, WebCdx_Uni2, WebCdx_UniNet, WebCdx_Dsc2, WebCdx_Sta"))
     End Sub
 
     ''' <summary>
@@ -179,13 +174,4 @@ Public Class JobTests
         drvTest.Run()
         Assert.Equal({"05,01,04"}, Drive.Rows("WebCta", "WebCta_MetPag"))
     End Sub
-
-    Private Shared Function Totals() As String()
-        Return Drive.Rows("WebCta", "WebCta_Fol, WebCta_Sub, WebCta_Dsc, WebCta_Net, WebCta_Iva, WebCta_Tot, WebCta_Pro, WebCta_Bru, " &
-                          "WebCta_Sub2, WebCta_Dsc2, WebCta_MetPag, WebCta_Sta")
-    End Function
-
-    Private Shared Function LinePrices() As String()
-        Return Drive.Rows("WebCdx", "WebCdx_Fol, WebCdx_Reg, WebCdx_Uni2, WebCdx_UniNet, WebCdx_Dsc2, WebCdx_Sta")
-    End Function
 End Class
