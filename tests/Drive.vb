@@ -1,7 +1,6 @@
 Imports System.IO
 Imports System.Net
 Imports System.Net.Sockets
-Imports System.Text
 Imports Microsoft.Data.Sqlite
 
 ''' <summary>
