@@ -14,8 +14,10 @@ CREATE TABLE WebPro (WebPro_Ptr varchar(5), WebPro_Fol varchar(6), WebPro_Fec da
   WebPro_Nol varchar(8), WebPro_Imp decimal(18,4), WebPro_Reg varchar(5));
 CREATE TABLE WebDsc (WebDsc_Ptr varchar(5), WebDsc_Fol varchar(6), WebDsc_Fec datetime, WebDsc_Plu varchar(5),
   WebDsc_Nol varchar(8), WebDsc_Imp decimal(18,4), WebDsc_Reg varchar(5));
+-- The key keeps a rerun of the same file from writing a payment twice.
 CREATE TABLE WebPag (WebPag_Ptr varchar(5), WebPag_Fol varchar(6), WebPag_Fec datetime, WebPag_Plu varchar(5),
-  WebPag_Nol varchar(8), WebPag_Imp decimal(18,4), WebPag_Reg varchar(5), WebPag_MetPag varchar(2));
+  WebPag_Nol varchar(8), WebPag_Imp decimal(18,4), WebPag_Reg varchar(5), WebPag_MetPag varchar(2),
+  UNIQUE (WebPag_Fol, WebPag_Fec, WebPag_Reg));
 -- Row '0001': tax included ("1"), rate, days kept, tax table, character, code flag ("1").
 CREATE TABLE WebPrm (WebPrm_Cve varchar(4), WebPrm_IvaInc varchar(1), WebPrm_PorIva decimal(18,4), WebPrm_Dias int,
   WebPrm_TabIva int, WebPrm_Car varchar(5), WebPrm_Upc varchar(1));

@@ -494,15 +494,10 @@ Module VtaWeb
                                     decPag = 0
                                 End Try
                                 ' Code "94" is never written as a payment, because it becomes a
-                                ' discount below. The same duplicate check as the discounts keeps
-                                ' a rerun from adding the payment twice.
+                                ' discount below.
                                 If decPag > 0 Then
                                     If Mid(strLinea, 31, 2) <> "94" Then
-                                        strDatos = "SELECT * FROM WebPag WHERE WebPag_Fol = " & PreparaStr(strFolCta) & " AND WebPag_Fec = " & PreparaStr(strFecG) & " AND WebPag_Reg = " & PreparaStr(strRcd)
-                                        Leer_Fol()
-                                        If bolExisteFol = False Then
-                                            Grabar_Pag()
-                                        End If
+                                        Grabar_Pag()
                                     End If
                                 End If
 
