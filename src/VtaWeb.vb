@@ -1312,7 +1312,8 @@ Module VtaWeb
     End Sub
 
     ''' <summary>
-    ''' Any failure of the statement is swallowed, and the caller carries on.
+    ''' A failure of the statement is written to the error log, and the caller carries on with
+    ''' strLinea as it was.
     ''' </summary>
     Private Sub Actualiza_datos()
         Try
@@ -1320,6 +1321,10 @@ Module VtaWeb
             cmdDatos.ExecuteNonQuery()
             Exit Sub
         Catch ex As Exception
+            Dim strLin As String = strLinea
+            strLinea = "VtaWeb: " & ex.Message
+            Grabar_error()
+            strLinea = strLin
             Exit Sub
         Finally
             cmdDatos.Dispose()
@@ -1666,7 +1671,7 @@ Module VtaWeb
             Try
                 datFecO = davPdv.Item(intJ).Item("aFec")
             Catch ex As Exception
-                strFecOG = Now.Date
+                datFecO = Now.Date
             End Try
             strFecOG = Format(datFecO.Date, "yyyyMMdd")
             Try
@@ -1760,7 +1765,7 @@ Module VtaWeb
             Try
                 datFecO = davPdv.Item(intJ).Item("aFec")
             Catch ex As Exception
-                strFecOG = Now.Date
+                datFecO = Now.Date
             End Try
             strFecOG = Format(datFecO.Date, "yyyyMMdd")
             Try
@@ -1822,7 +1827,7 @@ Module VtaWeb
             Try
                 datFecO = davPdv.Item(intJ).Item("aFec")
             Catch ex As Exception
-                strFecOG = Now.Date
+                datFecO = Now.Date
             End Try
             strFecOG = Format(datFecO.Date, "yyyyMMdd")
             Try

@@ -92,6 +92,10 @@ Public Class JobTests
                          Drive.Rows("WebDsc", "WebDsc_Fol, WebDsc_Reg, WebDsc_Ptr, WebDsc_Fec, WebDsc_Plu, WebDsc_Nol, WebDsc_Imp"))
             Assert.Equal({$"002283|00009|00005|{strToday}|95001|PROMO|5"},
                          Drive.Rows("WebPro", "WebPro_Fol, WebPro_Reg, WebPro_Ptr, WebPro_Fec, WebPro_Plu, WebPro_Nol, WebPro_Imp"))
+            If intRun = 2 Then
+                ' A statement that fails is logged: here the payments that WebPag's key refuses.
+                Assert.StartsWith("VtaWeb: SQLite Error 19: 'UNIQUE constraint failed: WebPag.", Drive.ErrorLog())
+            End If
         Next
     End Sub
 
