@@ -1047,7 +1047,7 @@ Module VtaWeb
             dapCta.SelectCommand = New SqlCommand(strCta, cnnBDCta)
             dasCta = New DataSet
             dapCta.Fill(dasCta, "tabCta")
-            datCta = CType(dasCta.Tables("tabCta"), DataTable)
+            datCta = dasCta.Tables("tabCta")
             If dasCta IsNot Nothing Then
                 davCta = New DataView
                 davCta = dasCta.Tables("tabCta").DefaultView
@@ -1065,7 +1065,7 @@ Module VtaWeb
             dapPag.SelectCommand = New SqlCommand(strPag, cnnBDPag)
             dasPag = New DataSet
             dapPag.Fill(dasPag, "tabPag")
-            datPag = CType(dasPag.Tables("tabPag"), DataTable)
+            datPag = dasPag.Tables("tabPag")
             If dasPag IsNot Nothing Then
                 davPag = New DataView
                 davPag = dasPag.Tables("tabPag").DefaultView
@@ -1083,7 +1083,7 @@ Module VtaWeb
             dapMpa.SelectCommand = New SqlCommand(strMpa, cnnBDMpa)
             dasMpa = New DataSet
             dapMpa.Fill(dasMpa, "tabMpa")
-            datMpa = CType(dasMpa.Tables("tabMpa"), DataTable)
+            datMpa = dasMpa.Tables("tabMpa")
             If dasMpa IsNot Nothing Then
                 davMpa = New DataView
                 davMpa = dasMpa.Tables("tabMpa").DefaultView
@@ -1101,7 +1101,7 @@ Module VtaWeb
             dapDatos.SelectCommand = New SqlCommand(strDatos, cnnBDWeb)
             dasDatos = New DataSet
             dapDatos.Fill(dasDatos, "tabCdx")
-            datDatos = CType(dasDatos.Tables("tabCdx"), DataTable)
+            datDatos = dasDatos.Tables("tabCdx")
             If dasDatos IsNot Nothing Then
                 davDatos = New DataView
                 davDatos = dasDatos.Tables("tabCdx").DefaultView
