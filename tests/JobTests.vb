@@ -32,7 +32,7 @@ Public Class JobTests
             Drive.Rec(1, "0010", 9, "1", 31, "92001", 37, "TARJETA", 70, "  104.40", 117, "00005"))
     End Sub
 
-    ' Job 1: setup and error log.
+    ' Setup and error log.
 
     <Fact>
     Public Sub MissingServidorTxtIsLoggedAndPosIsMade()
@@ -52,7 +52,7 @@ Public Class JobTests
         Assert.Equal("VtaWeb: No hay conexión a BDRfc. " & vbCrLf, Drive.ErrorLog())
     End Sub
 
-    ' Job 2: purge.
+    ' Purge.
 
     <Fact>
     Public Sub PurgeDeletesRowsOlderThanWebPrmDays()
@@ -69,7 +69,7 @@ Public Class JobTests
         Next
     End Sub
 
-    ' Job 3: the day's file, copied from the register's share; a second run adds nothing twice.
+    ' The day's file, copied from the register's share; a second run adds nothing twice.
     ' Folios in base 40, the decimal quantity, the name rules and the 16% of a missing RfcIvas row.
 
     <Fact>
@@ -109,7 +109,7 @@ Public Class JobTests
         Assert.Equal({"000001|8|108"}, Drive.Rows("WebCta", "WebCta_Fol, WebCta_Iva, WebCta_Tot"))
     End Sub
 
-    ' Job 4: yesterday's backup.
+    ' Yesterday's backup.
 
     <Fact>
     Public Sub BackupLoadReplacesYesterdayAndCleansUp()
@@ -144,7 +144,7 @@ Public Class JobTests
         Assert.False(File.Exists($"{Drive.Root}/TrfRfc/BK{strDay}.zip"))
     End Sub
 
-    ' Job 5: recompute, with tax-included prices ("1") and without ("0").
+    ' Recompute, with tax-included prices ("1") and without ("0").
 
     <Theory>
     <InlineData("1", "000042|100|0|100|16|116|0|116|116|0|01|1,002283|100|10|90|14.4|104.4|5|109.4|116|11.6|04|1",
